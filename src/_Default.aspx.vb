@@ -5,7 +5,7 @@ Partial Public Class _Default
 
     Dim adp As New PeopleRepository
 
-    Public Sub New()
+    Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         AddHandler dgX.ItemDataBound, AddressOf dgX_ItemDataBound
     End Sub
 
@@ -90,6 +90,23 @@ Partial Public Class _Default
         End Select
 
         Call GetData()
+    End Sub
+
+    Private Sub dgX_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs)
+
+        Dim cls As clsPeople = e.Item.DataItem
+        Dim sDOB As String = ""
+
+        If (cls Is Nothing) Then Exit Sub
+        If (cls.DateOfBirth.HasValue) Then sDOB = cls.DateOfBirth.Value.ToString("dd-MMM-yyyy")
+
+        Select Case e.Item.ItemType
+            Case ListItemType.EditItem
+                CType(e.Item.FindControl("sDOB"), TextBox).Text = sDOB
+            Case ListItemType.Item, ListItemType.AlternatingItem
+                e.Item.Cells(2).Text = sDOB
+        End Select
+
     End Sub
 
     Private Sub dgX_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles dgX.PageIndexChanged
