@@ -30,5 +30,6 @@ CONF
 fastcgi-mono-server4 /applications=/:"$site" /socket=tcp:127.0.0.1:$((port + 1)) &
 nginx -c "$run/nginx.conf" &
 trap 'kill $(jobs -p) 2>/dev/null; rm -rf "$run"' EXIT
+trap exit INT TERM
 echo "Open http://127.0.0.1:$port/Default.aspx"
 wait
