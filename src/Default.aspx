@@ -16,8 +16,8 @@
                 </asp:TemplateColumn>
                 <asp:TemplateColumn HeaderText="First name">
                     <ItemTemplate><%# Eval("sFirstName") %></ItemTemplate>
-                    <EditItemTemplate><asp:TextBox ID="sFisrtName" runat="server" Text='<%# Eval("sFirstName") %>' /></EditItemTemplate>
-                    <FooterTemplate><asp:TextBox ID="sFisrtName" runat="server" /></FooterTemplate>
+                    <EditItemTemplate><asp:TextBox ID="sFirstName" runat="server" Text='<%# Eval("sFirstName") %>' /></EditItemTemplate>
+                    <FooterTemplate><asp:TextBox ID="sFirstName" runat="server" /></FooterTemplate>
                 </asp:TemplateColumn>
                 <asp:TemplateColumn HeaderText="Date of birth">
                     <EditItemTemplate><asp:TextBox ID="sDOB" runat="server" /></EditItemTemplate>

@@ -68,12 +68,12 @@ Partial Public Class _Default
                 Dim cls As clsPeople
                 Dim sLastName As TextBox = e.Item.FindControl("sLastName")
                 ' The lookup name must match the TextBox ID in the page markup exactly.
-                Dim sFisrtName As TextBox = e.Item.FindControl("sFisrtName")
+                Dim sFirstName As TextBox = e.Item.FindControl("sFirstName")
                 Dim sDOB As TextBox = e.Item.FindControl("sDOB")
 
                 cls = New clsPeople
                 cls.sLastName = sLastName.Text
-                cls.sFirstName = sFisrtName.Text
+                cls.sFirstName = sFirstName.Text
 
                 ' Text that is not a date leaves DateOfBirth empty, so dDOB is stored as NULL.
                 If (IsDate(sDOB.Text)) Then
@@ -118,14 +118,14 @@ Partial Public Class _Default
     Private Sub dgX_UpdateCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgX.UpdateCommand
 
         Dim sLastName As TextBox = e.Item.FindControl("sLastName")
-        Dim sFisrtName As TextBox = e.Item.FindControl("sFisrtName")
+        Dim sFirstName As TextBox = e.Item.FindControl("sFirstName")
         Dim sDOB As TextBox = e.Item.FindControl("sDOB")
 
         Dim cls As New clsPeople
 
         cls.ID = dgX.DataKeys(e.Item.ItemIndex)
         cls.sLastName = sLastName.Text
-        cls.sFirstName = sFisrtName.Text
+        cls.sFirstName = sFirstName.Text
 
         If (IsDate(sDOB.Text)) Then
             cls.DateOfBirth = CDate(sDOB.Text)

@@ -7,7 +7,7 @@ Public Class PeoplePageTests
     Private Shared ReadOnly Samples As String() = {"Doe John 12-Mar-1966", "Falls Angelina 08-Nov-1991", "Smith Fred 15-Aug-2015"}
 
     Private Shared Sub Add(site As Site, last As String, first As String, dob As String)
-        site.Post(site.Name("btnInsert"), site.Name("sLastName"), last, site.Name("sFisrtName"), first, site.Name("sDOB"), dob)
+        site.Post(site.Name("btnInsert"), site.Name("sLastName"), last, site.Name("sFirstName"), first, site.Name("sDOB"), dob)
     End Sub
 
     <Fact>
@@ -33,7 +33,7 @@ Public Class PeoplePageTests
     Public Sub EditShowsTheRowsValuesAndCancelChangesNothing()
         Using site As New Site
             site.Post(site.Link("Edit", 1))
-            Assert.Equal({"Falls", "Angelina", "08-Nov-1991"}, {site.Value("sLastName"), site.Value("sFisrtName"), site.Value("sDOB")})
+            Assert.Equal({"Falls", "Angelina", "08-Nov-1991"}, {site.Value("sLastName"), site.Value("sFirstName"), site.Value("sDOB")})
             Assert.Equal("", site.Name("btnInsert"))
             site.Post(site.Link("Cancel"))
             Assert.Equal(Samples, site.People())
@@ -45,7 +45,7 @@ Public Class PeoplePageTests
     Public Sub UpdateStoresTheNewValues()
         Using site As New Site
             site.Post(site.Link("Edit", 1))
-            site.Post(site.Link("Update"), site.Name("sLastName"), "Adams", site.Name("sFisrtName"), "Angie", site.Name("sDOB"), "09-Dec-1992")
+            site.Post(site.Link("Update"), site.Name("sLastName"), "Adams", site.Name("sFirstName"), "Angie", site.Name("sDOB"), "09-Dec-1992")
             Assert.Equal("Item updated successfully.", site.Message())
             Assert.Equal({"Adams Angie 09-Dec-1992", Samples(0), Samples(2)}, site.People())
         End Using
